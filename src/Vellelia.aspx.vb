@@ -347,6 +347,8 @@ Partial Public Class Vellelia
                     ' IndexOutOfRangeException.
                     ExpDt = xeleDItem.Attributes("ExpiryDate").Value.Split("/")
                     ExpiryDate = ExpDt(1) & "/" & Right(ExpDt(2), 2)
+                Else
+                    ExpiryDate = ""
                 End If
                 WriteLine4Dtl = New StringBuilder
 
