@@ -16,7 +16,7 @@ fi
 dotnet build "$ROOT/src" -v q -nologo
 
 [ -f "$RUN/nginx.pid" ] && nginx -c "$RUN/nginx.conf" -s quit 2>/dev/null || true
-pkill -f "fastcgi-mono-server4.exe /applications=/:$ROOT" || true
+pkill -f "fastcgi-mono-server4.exe /applications=" || true
 sleep 1
 cd "$RUN"
 PATH="$ROOT/stubs:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 "/applications=/:$ROOT" /socket=tcp:127.0.0.1:9000 > "$RUN/fastcgi.log" 2>&1 &
@@ -40,4 +40,5 @@ http {
 }
 CONF
 nginx -c "$RUN/nginx.conf"
+for i in $(seq 30); do (exec 3<>/dev/tcp/127.0.0.1/9000) 2>/dev/null && break; sleep 1; done
 echo "http://127.0.0.1:8080/src/Vellelia.aspx"
