@@ -492,6 +492,10 @@ Partial Public Class Vellelia
             fs.Close()
         Catch ex As Exception
             PrintResult = ex.Message & "Error Check = " & error_check
+        Finally
+            If objWrite IsNot Nothing Then objWrite.Close()
+            If fs IsNot Nothing Then fs.Close()
+            If Con IsNot Nothing Then Con.Close()
         End Try
         Return PrintResult
     End Function

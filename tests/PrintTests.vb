@@ -53,6 +53,10 @@ Public Class PrintTests
         Assert.Contains("Internal Purchase", Text.Select(Function(Line) Line.Trim()))
         Assert.Equal(4, Text.Count(Function(Line) Line.StartsWith("  A1 Product ")))
         Assert.Contains("Amount In Words :Rupees One Lakh One Thousand Two Hundred Ninety One and Twenty Three Paise Only", Text)
+        ' Each print closes its connection, so the database does not run out of them.
+        For Time As Integer = 1 To 100
+            Assert.Equal("1", Print(11, 1))
+        Next
     End Sub
 
     <Fact>
@@ -96,9 +100,11 @@ Public Class PrintTests
     End Sub
 
     <Fact>
-    Public Sub ZeroLinesPerPageWithProductsGivesError()
+    Public Sub ZeroLinesPerPageWithProductsGivesErrorAndClosesFile()
         MakeTransaction(16, 1)
         SetStoreOption(16, 11, 42, "LinesPerPage4IP", "0")
         Assert.EndsWith("Error Check = EMI NoofLines", Print(16, 1))
+        ' The failed print has let go of its file, so what it wrote can be read.
+        Assert.Contains("GRN No   : IP1", File.ReadAllText(Path.Combine(Folder, "IP1.txt")))
     End Sub
 End Class
