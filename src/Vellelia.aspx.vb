@@ -371,8 +371,8 @@ Partial Public Class Vellelia
 
                 ' RowCount is checked before it is incremented. With NoofLines = 10, the first
                 ' "Continued..." follows the 11th product line, and each later one follows every
-                ' further 10 lines.
-                If RowCount = NoofLines And Not Count = 0 Then
+                ' further 10 lines. Count is still 1 at the last product, which gets none.
+                If RowCount = NoofLines And Not Count = 1 Then
                     objWrite.WriteLine()
                     objWrite.WriteLine("Continued...".PadLeft(62))
                     ' ForwardFeedLen blank lines move the paper to the next form after each page
