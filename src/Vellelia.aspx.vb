@@ -49,8 +49,7 @@ Partial Public Class Vellelia
 
         IPprint.Mode = ""
 
-        Dim s As String = CType(IPprint.CreatePrint, String)
-        Dim i As Integer = 1
+        IPprint.CreatePrint()
     End Sub
     ''' <summary>
     ''' Writes the receipt note to FilePath\&lt;Series&gt;&lt;Number&gt;.txt. Returns "1" on
@@ -99,7 +98,7 @@ Partial Public Class Vellelia
             'Creating DB Connection
             error_check = "EMI GetConnection"
             ' The connection is kept in a field and opened only if it is not already open.
-            Con = CType(Helper.GetConnection(), System.Data.Common.DbConnection)
+            Con = Helper.GetConnection()
 
             If Con.State <> ConnectionState.Open Then
                 Con.Open()
@@ -274,7 +273,7 @@ Partial Public Class Vellelia
             End If
 
             error_check = "EMI Type"
-            objWrite.WriteLine(TransType.ToString.PadLeft(((LineCount) / 2) + (TransType.ToString.Length / 2)))
+            objWrite.WriteLine(TransType.PadLeft(((LineCount) / 2) + (TransType.Length / 2)))
 
             error_check = "EMI FORM 8H"
             ' Right-aligns the label so it ends at column 78.
@@ -450,7 +449,7 @@ Partial Public Class Vellelia
                     ' Every LF has just become a space, so the split breaks only at CR. Each line
                     ' after the first therefore starts with the space left by its LF, which the
                     ' short-line branch below strips.
-                    lineArray = sr.ReadToEnd.Replace(vbLf, " ").ToString.Split(vbCrLf)
+                    lineArray = sr.ReadToEnd.Replace(vbLf, " ").Split(vbCrLf)
 
                 End Using
 
