@@ -23,10 +23,6 @@ Partial Public Class Vellelia
     Private Con As Common.DbConnection
     Private ParamTable As Hashtable
 
-    Private PrintResult As String = "1"
-
-    Private ParentFolderName As String
-
     Private ForwardFeedLen, ReverseFeedLen As Integer
     Private BottomLines, TopLines, NoofLines As Integer
     Private OPMS As Option4Store
@@ -65,8 +61,6 @@ Partial Public Class Vellelia
         Dim StoreDetails As String
         Dim ClientDetails As String
         Dim dsDocument As XmlDocument
-        Dim Details As StringBuilder
-        Dim Summary As StringBuilder
         Dim BillDetails As String
         Dim ExpiryDate As String = ""
         Dim ExpDt() As String
@@ -83,7 +77,6 @@ Partial Public Class Vellelia
         Dim dsHdr As XmlDocument
         Dim Count As Integer = 0
         Dim RowCount As Integer = 0
-        Dim GoodsCss As StringBuilder
         Dim PrecQty As String = ""
         Dim PrecAmt As String = ""
         ' Print width in columns. It is used for centring, the dash rules and wrapping the terms
@@ -106,9 +99,6 @@ Partial Public Class Vellelia
 
             error_check = "EMI Hashtable"
             ParamTable = New Hashtable
-            Summary = New StringBuilder
-            Details = New StringBuilder
-            GoodsCss = New StringBuilder
 
             error_check = "EMI Header Information"
 
