@@ -12,7 +12,7 @@ Imports System.IO
 Partial Public Class Vellelia
     Inherits System.Web.UI.Page
     Implements Fennoren.Shopaid.Interfaces.IIPPrint
-    Private Print_Mode, Print_TerminalNumber As String
+    Private Print_Mode As String, Print_TerminalNumber As Integer
     Private Print_TransactionDate As Date
     Private Print_TransactionNumber As Integer
     Private Print_TransactionSeries, Print_Type As String
