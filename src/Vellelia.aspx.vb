@@ -81,7 +81,7 @@ Partial Public Class Vellelia
         Dim PrecAmt As String = ""
         ' Print width in columns. It is used for centring, the dash rules and wrapping the terms
         ' text.
-        Dim LineCount As Integer = 92
+        Dim PrintWidth As Integer = 92
         Dim Terms As String = ""
         Dim i As Integer
         Dim PrintResult As String = "1"
@@ -199,7 +199,7 @@ Partial Public Class Vellelia
             ' "/" gives a Double here, which is rounded when passed to PadLeft. This centres the
             ' text on column 46. A 10-character name pads to 46 + 5 = 51, so 41 spaces come before
             ' it.
-            objWrite.WriteLine(Clientname.PadLeft(((LineCount) / 2) + (Clientname.Length / 2)))
+            objWrite.WriteLine(Clientname.PadLeft((PrintWidth / 2) + (Clientname.Length / 2)))
 
             'Address1
             error_check = "EMI Address1"
@@ -212,7 +212,7 @@ Partial Public Class Vellelia
                 lc_Addr.Append("," & xeleLoc.Attributes("Address2").Value & ",")
             End If
             error_check = "EMI Set Address 1"
-            objWrite.WriteLine(lc_Addr.ToString.PadLeft(((LineCount) / 2) + (lc_Addr.ToString.Length / 2)))
+            objWrite.WriteLine(lc_Addr.ToString.PadLeft((PrintWidth / 2) + (lc_Addr.ToString.Length / 2)))
             lc_Addr.Remove(0, lc_Addr.Length)
 
             'Address3
@@ -230,7 +230,7 @@ Partial Public Class Vellelia
                 lc_Addr.Append("-" & xeleLoc.Attributes("Pincode").Value)
             End If
             error_check = "EMI Set Address 2"
-            objWrite.WriteLine(lc_Addr.ToString.PadLeft(((LineCount) / 2) + (lc_Addr.ToString.Length / 2)))
+            objWrite.WriteLine(lc_Addr.ToString.PadLeft((PrintWidth / 2) + (lc_Addr.ToString.Length / 2)))
             lc_Addr.Remove(0, lc_Addr.Length)
 
             error_check = "EMI DLNumber"
@@ -263,7 +263,7 @@ Partial Public Class Vellelia
             End If
 
             error_check = "EMI Type"
-            objWrite.WriteLine(TransType.PadLeft(((LineCount) / 2) + (TransType.Length / 2)))
+            objWrite.WriteLine(TransType.PadLeft((PrintWidth / 2) + (TransType.Length / 2)))
 
             error_check = "EMI FORM 8H"
             ' Right-aligns the label so it ends at column 78.
@@ -299,7 +299,7 @@ Partial Public Class Vellelia
             objWrite.WriteLine(Left("Supplier : " & xeleHItem.Attributes("SupplierName").Value, 40).PadRight(71) & "GRN Time" & " : " & xeleHItem.Attributes("GRNTime").Value)
 
             ' Written without a line end. The header's leading vbCrLf closes this line.
-            For col As Integer = 1 To LineCount
+            For col As Integer = 1 To PrintWidth
                 objWrite.Write("-")
             Next
 
@@ -321,7 +321,7 @@ Partial Public Class Vellelia
             ConHead &= "Amount".PadRight(6)
             objWrite.WriteLine(ConHead)
 
-            For col As Integer = 1 To LineCount
+            For col As Integer = 1 To PrintWidth
                 objWrite.Write("-")
             Next
             ' Ends the dash rule, which was written without a line end.
@@ -341,7 +341,7 @@ Partial Public Class Vellelia
                 End If
                 WriteLine4Dtl = New StringBuilder
 
-                ' Detail row widths are 5+18+4+7+13+5+7+8+7+5+4+9 = 92, matching LineCount. Left()
+                ' Detail row widths are 5+18+4+7+13+5+7+8+7+5+4+9 = 92, matching PrintWidth. Left()
                 ' cuts only the product, manufacturer, batch and tax fields. A longer value in any
                 ' other field pushes the rest of the row right.
                 WriteLine4Dtl.Append(xeleDItem.Attributes("SubLocationCode").Value.PadLeft(4) & " ")
@@ -448,10 +448,10 @@ Partial Public Class Vellelia
                     ' Lines longer than the print width are cut into 92-character pieces, so a
                     ' 200-character line prints as 92, 92 and 16. These pieces keep their leading
                     ' space.
-                    If line.Length > LineCount Then
+                    If line.Length > PrintWidth Then
 
-                        For pos As Integer = 0 To line.Length - 1 Step LineCount
-                            objWrite.WriteLine(line.Substring(pos, Math.Min(LineCount, line.Length - pos)))
+                        For pos As Integer = 0 To line.Length - 1 Step PrintWidth
+                            objWrite.WriteLine(line.Substring(pos, Math.Min(PrintWidth, line.Length - pos)))
                         Next
 
                     ElseIf line.Length > 0 Then
