@@ -465,15 +465,15 @@ Partial Public Class Vellelia
             End If
 
             error_check = "EMI FeedLines"
-            Dim ss As String
+            Dim FeedLines As String
             ' Feeds the paper past the end of the note to the next form.
             If ForwardFeedLen > 0 Then
-                ss = ""
+                FeedLines = ""
                 For i = 1 To ForwardFeedLen
-                    ss &= vbCrLf
+                    FeedLines &= vbCrLf
                 Next
 
-                objWrite.Write(ss)
+                objWrite.Write(FeedLines)
             End If
 
             objWrite.Close()
