@@ -289,7 +289,7 @@ Partial Public Class Vellelia
             error_check = "EMI GRN No"
 
             'GRN Number,Date,Time
-            TransDate = Format(Print_TransactionDate, "dd/MM/yyy")
+            TransDate = Format(Print_TransactionDate, "dd/MM/yyyy")
             ' The number part is cut at 70 characters and padded to 71, so "GRN Date" always
             ' starts at column 72.
             objWrite.WriteLine(Left("GRN No   : " & FileName, 70).PadRight(71) & "GRN Date" & " : " & TransDate)
