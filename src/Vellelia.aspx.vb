@@ -61,6 +61,7 @@ Partial Public Class Vellelia
         Dim StoreDetails As String
         Dim ClientDetails As String
         Dim dsDocument As XmlDocument
+        Dim BillHeader As String
         Dim BillDetails As String
         Dim ExpiryDate As String = ""
         Dim ExpDt() As String
@@ -111,7 +112,7 @@ Partial Public Class Vellelia
 
             error_check = "EMI Header"
             'Get Header Information.
-            StoreDetails = IPPrintHelper.GetBillCopyHeader4Print(Con, ParamTable)
+            BillHeader = IPPrintHelper.GetBillCopyHeader4Print(Con, ParamTable)
 
             error_check = "EMI Detail Information"
             'Config ParamTable
@@ -144,11 +145,11 @@ Partial Public Class Vellelia
 
             error_check = "EMI Header XML"
             'Parse Document
-            If StoreDetails.Contains("<BillInfo>") Then
+            If BillHeader.Contains("<BillInfo>") Then
                 dsHdr = New XmlDocument
-                dsHdr.LoadXml(StoreDetails)
+                dsHdr.LoadXml(BillHeader)
             Else
-                Throw New ApplicationException(StoreDetails & " - ssp_BillCopyHeader4Print")
+                Throw New ApplicationException(BillHeader & " - ssp_BillCopyHeader4Print")
             End If
 
             error_check = "EMI Detail XML"
